@@ -123,13 +123,21 @@ Public Class MainWindow
                 ffmpegArgs = $"-y -i ""{selectedFilePath}"" -vn -acodec pcm_s16le -ar 16000 -ac 1 ""{mjokswavPath}"""
             End If
 
-            ' Conversion must finish before the runner opens the wav file.
-            Await RunFfmpegWithProgress(ffmpegArgs)
+            Try
+                ' Conversion must finish before the runner opens the wav file.
+                Await RunFfmpegWithProgress(ffmpegArgs)
 
-            ' The item text, "small" by default, is passed to the runner as the model name.
-            Dim modelName = CType(cmbModel.SelectedItem, ComboBoxItem).Content.ToString()
+                ' The item text, "small" by default, is passed to the runner as the model name.
+                Dim modelName = CType(cmbModel.SelectedItem, ComboBoxItem).Content.ToString()
 
-            Await StartWhisperProcessAsync(mjokswavPath, modelName)
+                Await StartWhisperProcessAsync(mjokswavPath, modelName)
+            Catch ex As Exception
+                ' A program that cannot start, or a failed conversion, ends the run and gives the
+                ' buttons back.
+                lblStatus.Text = $"エラー: {ex.Message}"
+                btnSelectFile.IsEnabled = True
+                btnStart.IsEnabled = True
+            End Try
 
         End If
     End Sub
@@ -138,36 +146,39 @@ Public Class MainWindow
         ' The duration is probed first so the stderr handler can turn times into percentages.
         totalDuration = Await GetDurationAsync(selectedFilePath)
         Await Task.Run(Sub()
-                           Dim ffmpeg As New Process()
-                           ffmpeg.StartInfo.FileName = "ffmpeg"
-                           ffmpeg.StartInfo.Arguments = args
-                           ffmpeg.StartInfo.CreateNoWindow = True
-                           ffmpeg.StartInfo.UseShellExecute = False
-                           ffmpeg.StartInfo.RedirectStandardError = True
+                           Using ffmpeg As New Process()
+                               ffmpeg.StartInfo.FileName = "ffmpeg"
+                               ffmpeg.StartInfo.Arguments = args
+                               ffmpeg.StartInfo.CreateNoWindow = True
+                               ffmpeg.StartInfo.UseShellExecute = False
+                               ffmpeg.StartInfo.RedirectStandardError = True
 
-                           AddHandler ffmpeg.ErrorDataReceived, Sub(s, e)
-                                                                    If Not String.IsNullOrEmpty(e.Data) Then
-                                                                        ' FFmpeg reports progress on stderr as
-                                                                        ' time=HH:MM:SS.ff. For example, 30 s of 120 s gives
-                                                                        ' 25%, capped at 100.
-                                                                        Dim match = Regex.Match(e.Data, "time=(\d{2}:\d{2}:\d{2}\.\d+)")
-                                                                        ' totalDuration stays 0 when ffprobe fails, so the
-                                                                        ' bar then stays still instead of dividing by zero.
-                                                                        If match.Success AndAlso totalDuration > 0 Then
-                                                                            Dim currentSeconds = TimeSpan.Parse(match.Groups(1).Value).TotalSeconds
-                                                                            Dim percent = Math.Min(CInt((currentSeconds / totalDuration) * 100), 100)
-                                                                            ' Output handlers run on a worker thread, so UI
-                                                                            ' changes go through the Dispatcher.
-                                                                            Dispatcher.Invoke(Sub() pbProgress.Value = percent)
+                               AddHandler ffmpeg.ErrorDataReceived, Sub(s, e)
+                                                                        If Not String.IsNullOrEmpty(e.Data) Then
+                                                                            ' FFmpeg reports progress on stderr as
+                                                                            ' time=HH:MM:SS.ff. For example, 30 s of 120 s gives
+                                                                            ' 25%, capped at 100.
+                                                                            Dim match = Regex.Match(e.Data, "time=(\d{2}:\d{2}:\d{2}\.\d+)")
+                                                                            ' totalDuration stays 0 when ffprobe fails, so the
+                                                                            ' bar then stays still instead of dividing by zero.
+                                                                            If match.Success AndAlso totalDuration > 0 Then
+                                                                                Dim currentSeconds = TimeSpan.Parse(match.Groups(1).Value).TotalSeconds
+                                                                                Dim percent = Math.Min(CInt((currentSeconds / totalDuration) * 100), 100)
+                                                                                ' Output handlers run on a worker thread, so UI
+                                                                                ' changes go through the Dispatcher.
+                                                                                Dispatcher.Invoke(Sub() pbProgress.Value = percent)
+                                                                            End If
                                                                         End If
-                                                                    End If
-                                                                End Sub
+                                                                    End Sub
 
-                           ffmpeg.Start()
-                           ' Asynchronous reading can begin only after Start, and it keeps stderr
-                           ' drained while WaitForExit blocks.
-                           ffmpeg.BeginErrorReadLine()
-                           ffmpeg.WaitForExit()
+                               ffmpeg.Start()
+                               ' Asynchronous reading can begin only after Start, and it keeps stderr
+                               ' drained while WaitForExit blocks.
+                               ffmpeg.BeginErrorReadLine()
+                               ffmpeg.WaitForExit()
+                               ' A file FFmpeg cannot decode must not leave the previous run's wav for the runner.
+                               If ffmpeg.ExitCode <> 0 Then Throw New InvalidOperationException($"音声の変換に失敗しました (終了コード {ffmpeg.ExitCode})")
+                           End Using
                        End Sub)
     End Function
 
@@ -175,58 +186,59 @@ Public Class MainWindow
         lblStatus.Text = "文字起こし準備中..."
 
         Await Task.Run(Sub()
-                           Dim p As New Process()
-                           p.StartInfo.FileName = "whisper_runner2.exe"
-                           p.StartInfo.Arguments = $"""{audioPath}"" {modelName}"
-                           p.StartInfo.CreateNoWindow = True
-                           p.StartInfo.UseShellExecute = False
-                           p.StartInfo.RedirectStandardOutput = True
-                           p.StartInfo.RedirectStandardError = True
+                           Using p As New Process()
+                               p.StartInfo.FileName = "whisper_runner2.exe"
+                               p.StartInfo.Arguments = $"""{audioPath}"" {modelName}"
+                               p.StartInfo.CreateNoWindow = True
+                               p.StartInfo.UseShellExecute = False
+                               p.StartInfo.RedirectStandardOutput = True
+                               p.StartInfo.RedirectStandardError = True
 
-                           AddHandler p.OutputDataReceived, Sub(s, e)
-                                                                ' Word lines have the form WORD_DATA|start|end|word,
-                                                                ' with times in seconds. Any text after a further
-                                                                ' "|" in the word is dropped.
-                                                                If Not String.IsNullOrEmpty(e.Data) AndAlso e.Data.StartsWith("WORD_DATA|") Then
-                                                                    Dim parts = e.Data.Split("|"c)
-                                                                    Dispatcher.Invoke(Sub()
-                                                                                          WordList.Add(New WordItem With {
-                                                                                                       .StartTime = Double.Parse(parts(1)),
-                                                                                                       .EndTime = Double.Parse(parts(2)),
-                                                                                                       .Word = parts(3)
-                                                                                                   })
-                                                                                      End Sub)
-                                                                End If
-                                                            End Sub
+                               AddHandler p.OutputDataReceived, Sub(s, e)
+                                                                    ' Word lines have the form WORD_DATA|start|end|word,
+                                                                    ' with times in seconds. Any text after a further
+                                                                    ' "|" in the word is dropped.
+                                                                    If Not String.IsNullOrEmpty(e.Data) AndAlso e.Data.StartsWith("WORD_DATA|") Then
+                                                                        Dim parts = e.Data.Split("|"c)
+                                                                        Dispatcher.Invoke(Sub()
+                                                                                              WordList.Add(New WordItem With {
+                                                                                                           .StartTime = Double.Parse(parts(1), System.Globalization.CultureInfo.InvariantCulture),
+                                                                                                           .EndTime = Double.Parse(parts(2), System.Globalization.CultureInfo.InvariantCulture),
+                                                                                                           .Word = parts(3)
+                                                                                                       })
+                                                                                          End Sub)
+                                                                    End If
+                                                                End Sub
 
-                           AddHandler p.ErrorDataReceived, Sub(s, e)
-                                                               If Not String.IsNullOrEmpty(e.Data) Then
-                                                                   ' Takes the number before "%|" in the runner's
-                                                                   ' stderr, so " 42%|" shows as 42%.
-                                                                   Dim m = Regex.Match(e.Data, "\s*(\d+)%\|")
-                                                                   If m.Success Then
-                                                                       Dim progress = Integer.Parse(m.Groups(1).Value)
-                                                                       Dispatcher.Invoke(Sub()
-                                                                                             pbProgress.Value = progress
-                                                                                             lblStatus.Text = $"文字起こし中... {progress}%"
-                                                                                         End Sub)
+                               AddHandler p.ErrorDataReceived, Sub(s, e)
+                                                                   If Not String.IsNullOrEmpty(e.Data) Then
+                                                                       ' Takes the number before "%|" in the runner's
+                                                                       ' stderr, so " 42%|" shows as 42%.
+                                                                       Dim m = Regex.Match(e.Data, "\s*(\d+)%\|")
+                                                                       If m.Success Then
+                                                                           Dim progress = Integer.Parse(m.Groups(1).Value)
+                                                                           Dispatcher.Invoke(Sub()
+                                                                                                 pbProgress.Value = progress
+                                                                                                 lblStatus.Text = $"文字起こし中... {progress}%"
+                                                                                             End Sub)
+                                                                       End If
                                                                    End If
-                                                               End If
-                                                           End Sub
+                                                               End Sub
 
-                           p.Start()
-                           p.BeginOutputReadLine()
-                           p.BeginErrorReadLine()
-                           ' The parameterless WaitForExit also waits for the redirected streams
-                           ' to drain, so every word is listed before the buttons come back.
-                           p.WaitForExit()
+                               p.Start()
+                               p.BeginOutputReadLine()
+                               p.BeginErrorReadLine()
+                               ' The parameterless WaitForExit also waits for the redirected streams
+                               ' to drain, so every word is listed before the buttons come back.
+                               p.WaitForExit()
 
-                           Dispatcher.Invoke(Sub()
-                                                 lblStatus.Text = "文字起こし完了"
-                                                 btnSelectFile.IsEnabled = True
-                                                 btnStart.IsEnabled = True
-                                                 btnSaveSRT.IsEnabled = True
-                                             End Sub)
+                               Dispatcher.Invoke(Sub()
+                                                     lblStatus.Text = "文字起こし完了"
+                                                     btnSelectFile.IsEnabled = True
+                                                     btnStart.IsEnabled = True
+                                                     btnSaveSRT.IsEnabled = True
+                                                 End Sub)
+                           End Using
                        End Sub)
     End Function
 
@@ -235,17 +247,18 @@ Public Class MainWindow
         Await Task.Run(Sub()
                            ' Any failure, such as ffprobe not being found, yields a duration of 0.
                            Try
-                               Dim p As New Process()
-                               p.StartInfo.FileName = "ffprobe"
-                               p.StartInfo.Arguments = $"-v error -show_entries format=duration -of default=noprint_wrappers=1:nokey=1 ""{path}"""
-                               p.StartInfo.RedirectStandardOutput = True
-                               p.StartInfo.UseShellExecute = False
-                               p.StartInfo.CreateNoWindow = True
-                               p.Start()
-                               ' Output is read to the end before WaitForExit so a full pipe
-                               ' cannot stall ffprobe. Unparsable output leaves duration at 0.
-                               Double.TryParse(p.StandardOutput.ReadToEnd().Trim(), duration)
-                               p.WaitForExit()
+                               Using p As New Process()
+                                   p.StartInfo.FileName = "ffprobe"
+                                   p.StartInfo.Arguments = $"-v error -show_entries format=duration -of default=noprint_wrappers=1:nokey=1 ""{path}"""
+                                   p.StartInfo.RedirectStandardOutput = True
+                                   p.StartInfo.UseShellExecute = False
+                                   p.StartInfo.CreateNoWindow = True
+                                   p.Start()
+                                   ' Output is read to the end before WaitForExit so a full pipe
+                                   ' cannot stall ffprobe. Unparsable output leaves duration at 0.
+                                   Double.TryParse(p.StandardOutput.ReadToEnd().Trim(), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, duration)
+                                   p.WaitForExit()
+                               End Using
                            Catch
                            End Try
                        End Sub)

@@ -176,7 +176,8 @@ Public Class MainWindow
                                ' drained while WaitForExit blocks.
                                ffmpeg.BeginErrorReadLine()
                                ffmpeg.WaitForExit()
-                               ' A file FFmpeg cannot decode must not leave the previous run's wav for the runner.
+                               ' A file FFmpeg cannot decode must not leave the previous run's wav for
+                               ' the runner.
                                If ffmpeg.ExitCode <> 0 Then Throw New InvalidOperationException($"音声の変換に失敗しました (終了コード {ffmpeg.ExitCode})")
                            End Using
                        End Sub)

@@ -56,7 +56,7 @@ Public Class MainWindow
     ''' </summary>
     Private Sub SetSelectedFile(filePath As String)
         selectedFilePath = filePath
-        lblSelectedFile.Text = System.IO.Path.GetFileName(selectedFilePath)
+        lblSelectedFile.Text = Path.GetFileName(selectedFilePath)
         btnStart.IsEnabled = True
 
         DropArea.Visibility = Visibility.Visible
@@ -70,7 +70,7 @@ Public Class MainWindow
     Private Sub btnSaveSRT_Click(sender As Object, e As RoutedEventArgs) Handles btnSaveSRT.Click
         Dim sfd As New SaveFileDialog() With {
             .Filter = "SRTファイル|*.srt",
-            .FileName = System.IO.Path.GetFileNameWithoutExtension(selectedFilePath) & ".srt"
+            .FileName = Path.GetFileNameWithoutExtension(selectedFilePath) & ".srt"
         }
 
         If sfd.ShowDialog() = True Then
@@ -83,7 +83,7 @@ Public Class MainWindow
                 sb.AppendLine(item.Word)
                 sb.AppendLine()
             Next
-            System.IO.File.WriteAllText(sfd.FileName, sb.ToString(), System.Text.Encoding.UTF8)
+            File.WriteAllText(sfd.FileName, sb.ToString(), Encoding.UTF8)
             MessageBox.Show("保存しました。")
         End If
 
@@ -112,7 +112,7 @@ Public Class MainWindow
 
             ' This fixed path in the application folder is reused on every run, and -y lets FFmpeg
             ' overwrite it.
-            Dim mjokswavPath = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mjoks.wav")
+            Dim mjokswavPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mjoks.wav")
             Dim ffmpegArgs As String
             ' IsChecked is a nullable Boolean, and an unset value counts as unchecked.
             If chkDenoise.IsChecked Then

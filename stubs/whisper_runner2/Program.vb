@@ -1,8 +1,5 @@
 ' Stand-in for the Whisper transcription runner whisper_runner2.exe: it recognizes no speech.
 ' It reports each voiced stretch of the wav file as a word named voice1, voice2, and so on.
-Imports System.Globalization
-Imports System.IO
-Imports System.Text
 
 Module Program
 
